@@ -105,7 +105,6 @@ Public Class ERacuniSlanjeRacuna
     Private Function DajMimeType(ByVal file_name As String) As String
 
         Dim strTemp As String = String.Empty
-        Dim strExtension As String = New FileInfo(file_name).Extension.Replace(".", "").ToLower
 
         ' Matches the argument itself, which callers pass as a lower-case extension with its
         ' leading dot, e.g. ".pdf". Anything not listed becomes application/octet-stream.
