@@ -256,6 +256,11 @@ Public Class ERacuniSlanjeRacuna
 
             If strXml.Length > 0 Then
 
+                'izbriši stari odgovor kako se ne bi pročitao kao odgovor na ovo slanje
+                If File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\inFarkturiranje_TEMP\response.xml") Then
+                    File.Delete(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\inFarkturiranje_TEMP\response.xml")
+                End If
+
                 'napravi xml
                 If NapraviXmlRacun(strXml, Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\inFarkturiranje_TEMP\invoice.xml") Then
 

@@ -161,10 +161,13 @@ Public Class SlanjeRacunaTests
 
     <Fact>
     Public Sub BezOdgovoraAlataNistaSeNeBiljezi()
+        Assert.True(Posalji("Firma d.o.o.", "", slanje.TablicaDokumenti.Rows.Add(1)("RBR")))
         baza.eRacuniExePath = "/bin/true"
-        Assert.False(Posalji("Firma d.o.o.", "", slanje.TablicaDokumenti.Rows.Add(1)("RBR")))
+        Assert.False(Posalji("Firma d.o.o.", "", slanje.TablicaDokumenti.Rows.Add(2)("RBR")))
         Assert.Equal(1, zatvorenePoruke)
-        NistaNijeZabiljezeno()
+        Assert.Equal(String.Empty, slanje.TrenutniElectronicID)
+        Assert.Equal({1, 1}, {RedciUBazi.Rows.Count, baza.TablicaDokumenti.Rows.Count})
+        Assert.Equal({CObj(1), CObj(0)}, Poslano)
     End Sub
 
     <Fact>
