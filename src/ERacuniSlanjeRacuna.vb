@@ -629,8 +629,7 @@ Public Class ERacuniSlanjeRacuna
                                             DATUM_RACUNA, VRIJEME_RACUNA, FILE_NAME, True) & vbNewLine
 
         ' A Nothing or empty list adds no extra attachments. A trailing or doubled semicolon gives
-        ' an empty entry, which still emits an attachment with an empty filename and empty
-        ' content.
+        ' an empty entry, whose file can't be read, so the whole document is not built.
         If Not _privitci Is Nothing Then
             If _privitci.Length > 0 Then
                 ' Example: "a.pdf;b.xml" splits into two entries and adds two AttachedDocument
@@ -719,8 +718,7 @@ Public Class ERacuniSlanjeRacuna
 
     ''' <summary>
     ''' Reads the whole file into memory. Any read failure, including a missing file or an empty
-    ''' name, returns an empty string instead of throwing, so the attachment is sent with no
-    ''' content.
+    ''' name, is thrown on to the caller, so SaljiRacun shows it and sends nothing.
     ''' </summary>
     Public Function DajFileBas64(ByVal file_name As String) As String
 
@@ -731,7 +729,7 @@ Public Class ERacuniSlanjeRacuna
             ' characters and a 3000-byte file gives 4000.
             strBase64 = Convert.ToBase64String(File.ReadAllBytes(file_name))
         Catch ex As Exception
-
+            Throw
         End Try
 
         Return strBase64

@@ -131,7 +131,8 @@ Public Class SlanjeRacunaTests
     <Fact>
     Public Sub OdbijeniDokumentSeNeBiljezi()
         Assert.False(Posalji("Firma & sin", "", slanje.TablicaDokumenti.Rows.Add(1)("RBR")))
-        Assert.Equal(1, zatvorenePoruke)
+        Assert.False(Posalji("Firma d.o.o.", Datoteka("nema.txt"), slanje.TablicaDokumenti.Rows(0)("RBR")))
+        Assert.Equal(2, zatvorenePoruke)
         NistaNijeZabiljezeno()
     End Sub
 
@@ -139,7 +140,7 @@ Public Class SlanjeRacunaTests
     Public Sub XmlSeGradiBezSlanja()
         Dim sadrzaj As String = Convert.ToBase64String(File.ReadAllBytes(Datoteka("racun.pdf")))
         Assert.Equal(sadrzaj, slanje.DajFileBas64(Datoteka("racun.pdf")))
-        Assert.Equal(String.Empty, slanje.DajFileBas64(Datoteka("nema.pdf")))
+        Assert.Throws(Of FileNotFoundException)(Function() slanje.DajFileBas64(Datoteka("nema.pdf")))
 
         Dim opci As New XmlDocument
         opci.LoadXml(slanje.DajXmlRacunGeneralDocument("Firma", "12345678901", "a@firma.hr", "Kupac", "10987654321", "b@kupac.hr",
