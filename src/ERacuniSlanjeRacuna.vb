@@ -101,14 +101,14 @@ Public Class ERacuniSlanjeRacuna
     ''' <summary>
     ''' Vraća Ms-dos mimeCode za pojedini tip dokumenta 
     ''' </summary>
-    ''' <param name="file_name">Ekstenzija dokumenta</param>
-    Private Function DajMimeType(ByVal file_name As String) As String
+    ''' <param name="file_extension">Ekstenzija dokumenta</param>
+    Private Function DajMimeType(ByVal file_extension As String) As String
 
         Dim strTemp As String = String.Empty
 
         ' Matches the argument itself, which callers pass as a lower-case extension with its
         ' leading dot, e.g. ".pdf". Anything not listed becomes application/octet-stream.
-        Select Case file_name
+        Select Case file_extension
             Case ".au"
                 strTemp &= "mimeCode=""audio/basic"" "
             Case ".avi"
