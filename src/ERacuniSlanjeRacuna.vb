@@ -54,7 +54,7 @@ Public Class ERacuniSlanjeRacuna
     ''' Sets up the working list. POSLANO cannot be null and starts at 0. RBR auto-increments and is
     ''' the key DodajRedakRacun uses to find the row to mark as sent.
     ''' </summary>
-    Private Function InicijalizirajTablice() As Byte
+    Private Sub InicijalizirajTablice()
 
         _TablicaDokumenti = New DataTable("Dokumenti")
 
@@ -82,7 +82,7 @@ Public Class ERacuniSlanjeRacuna
             .Item("RBR").AllowDBNull = False
         End With
 
-    End Function
+    End Sub
 
     ''' <summary>
     ''' The working list is created here, so a new instance always starts with an empty
